@@ -41,8 +41,8 @@ Public Class pelritoProgress
             panelProgress.Visible = False
             picEmpty.Location = panelProgress.Location
             picFull.Location = panelProgress.Location
-            picEmpty.Image = New Bitmap(sEmpty)
-            picFull.Image = New Bitmap(sFull)
+            picEmpty.Image = New Bitmap(IO.Path.GetFullPath(sEmpty))
+            picFull.Image = New Bitmap(IO.Path.GetFullPath(sFull))
             picEmpty.Visible = True
             picFull.Visible = True
         End If
