@@ -869,6 +869,7 @@ Public Class frmSync
         For Each sServerPath In lstFiles
 
             Dim sLocalPath As String = ""
+            Dim bPlainCSV As Boolean = False
 
             If Path.GetExtension(sServerPath).ToUpper = ".JFL" Then
                 ' Each JFL gets its own job folder named after the file.
@@ -885,12 +886,11 @@ Public Class frmSync
                     sLastLanviVanFolder = sCSVfolder
                 Else
                     sCSVfolder = pelritoUtils.GetMyJobDataFolder & "\" & Path.GetFileNameWithoutExtension(sServerPath)
-                    sCSVfolder = ""
+                    bPlainCSV = True
                 End If
                 Directory.CreateDirectory(sCSVfolder)
-                sLocalPath = sCSVfolder & "\" & Path.GetFileName(sServerPath)
-                'just assume the JFL name isn't fixed
-                If sCSVfolder = "" Then ConvertCSVtoJFL(sLocalPath)
+                ' Stored with the ".CSV" that ConvertLANVIVANCSVtoJFL looks for, whatever the server's case.
+                sLocalPath = sCSVfolder & "\" & Path.GetFileNameWithoutExtension(sServerPath) & ".CSV"
             Else
                 Dim sInbox As String = pelritoUtils.GetMyDaldarixFolder & "\inbox"
                 Directory.CreateDirectory(sInbox)
@@ -899,6 +899,8 @@ Public Class frmSync
 
 
             If Not myFTP.RetrieveFromFTP(sServerPath, sLocalPath, True) Then Return False
+            'just assume the JFL name isn't fixed
+            If bPlainCSV Then ConvertCSVtoJFL(sLocalPath)
             _iDownloadCount += 1
         Next
 

@@ -376,7 +376,7 @@ Public Class pelritoUtils
 
         i = sStr.IndexOf(sChar, 0)
 
-        Do While (i > 0)
+        Do While (i >= 0)
             iCount += 1
             i = sStr.IndexOf(sChar, i + 1)
         Loop
