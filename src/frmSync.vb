@@ -99,10 +99,8 @@ Public Class frmSync
             'Chunk the file if a send takes place part way through a job
             If sLine.StartsWith("{Comment:""Job Sent") Then iTopOfChanges = iLinePos
 
-            ' The offset is counted in bytes and assumes every line ends in CR LF and holds
-            ' single-byte characters. Any other encoding or line ending puts the later seek in the
-            ' wrong place.
-            iLinePos += sLine.Length + 2
+            ' Counted in lines, so the encoding and the line ends don't matter.
+            iLinePos += 1
         Loop
         oSR.Close()
 
@@ -111,9 +109,8 @@ Public Class frmSync
             Return False
         End If
         oSR = New StreamReader(sJOB)
-        ' The reader has not read anything yet, so setting the base stream position here really
-        ' does start reading at iTopOfChanges.
-        oSR.BaseStream.Position = iTopOfChanges
+        ' The lines before iTopOfChanges are skipped, so reading starts at the start point.
+        For i As Integer = 1 To iTopOfChanges : oSR.ReadLine() : Next
 
         Dim oSW As New StreamWriter(sPartialJOB)
         ' The first line of the job is always copied, so the partial file keeps the job header
@@ -203,9 +200,9 @@ Public Class frmSync
             File.Copy(sSSF, sJobSSFFile, True)
 
             Dim sBackupSSFfile As String = Path.ChangeExtension(sSSF, ".backupSSF")
-            ' The original is renamed so the next sync does not copy it again. File.Move throws if
-            ' a .backupSSF of that name already exists.
-            File.Move(sSSF, sBackupSSFfile)
+            ' The original is renamed so the next sync does not copy it again. A .backupSSF of that
+            ' name from an earlier sync is kept, and this one gets a (1), (2) ... name.
+            File.Move(sSSF, pelritoUtils.MkUnique(sBackupSSFfile))
         Next
 
     End Sub
@@ -306,7 +303,7 @@ Public Class frmSync
                     ' The name is the folder path plus a suffix, e.g.
                     ' "...\OutBox\Site1~<timestamp>.zip", so the zip sits in OutBox beside the
                     ' folder it came from.
-                    Dim sZipFile As String = sFolder & Now.ToString("~yyyyMMddhhmmss") & ".zip"
+                    Dim sZipFile As String = sFolder & Now.ToString("~yyyyMMddHHmmss") & ".zip"
                     cZip.Create(sZipFile)
                     iCount = 0
                 End If
@@ -468,8 +465,9 @@ Public Class frmSync
             Else
                 Dim sLineFields() As String = sLine.Split(",")
                 sPlotID = sLineFields(0)
-                ' When column 0 is empty, the plot ID is built from columns 1 to 3 joined by "/".
-                If sPlotID = "" Then sPlotID = sLineFields(1) & "/" & sLineFields(2) & "/" & sLineFields(3)
+                ' When column 0 is empty, the plot ID is built from columns 1 to 3 joined by "~", as
+                ' ConvertLANVIVANCSVtoJFL builds the burial's.
+                If sPlotID = "" Then sPlotID = sLineFields(1) & "~" & sLineFields(2) & "~" & sLineFields(3)
                 If sPlotID = sFindPlotID Then
                     ' Columns from 4 onward become D_ fields named by the header. A row longer
                     ' than the header stops at the last named column. Every matching row is
@@ -565,7 +563,7 @@ Public Class frmSync
                         'Check to see if the Plot FOID's been this one before
                         sCollection = "_CLASS:""PLOT"",_FOID:""" & sCurrentFOID & """,_GEOM:""POINT(0 0)"",_STYLE:""Yellow,1"""
                         ' Columns with an empty header name are left out. A row with more fields
-                        ' than the header clears the record.
+                        ' than the header clears the record and is skipped.
                         For i As Integer = 1 To sLineParts.Length - 1
                             Try
                                 If sHeader(i) <> "" Then
@@ -573,7 +571,7 @@ Public Class frmSync
                                 End If
                             Catch
                                 sCollection = ""
-                                Exit For
+                                Continue Do
                             End Try
                         Next
                         sOldFOID = sCurrentFOID
@@ -790,7 +788,7 @@ Public Class frmSync
         pelritoUtils.pauseForSecs(1)
         Dim bGotFiles As Boolean = myFTP.GetRecursiveFileList(sRoot, MapFiles)
 
-        If MapFiles Is Nothing Then
+        If Not bGotFiles Then
             UpdateStatus("No Maps")
             pelritoUtils.pauseForSecs(1)
             Return True
@@ -847,7 +845,7 @@ Public Class frmSync
     Private Function RetreiveMyInboxFromFTP() As Boolean
 
         Dim sUserName As String = pelritoUtils.GetConfigSetting("USERNAME")
-        Dim sLastLanviVanFolder As String = ""
+        Dim lstLanviVanFolders As New List(Of String)
 
         Dim lstFiles As List(Of String)
         lstFiles = myFTP.GetFileList(sUserName)
@@ -883,7 +881,7 @@ Public Class frmSync
                     ' A burial file and a deeds file that share a prefix land in one job folder,
                     ' e.g. Site9_burialrecords.csv and Site9_deeds.csv both go to JobData\Site9.
                     sCSVfolder = pelritoUtils.GetMyJobDataFolder & "\" & Path.GetFileNameWithoutExtension(sServerPath).Replace("_burialrecords", "").Replace("_deeds", "")
-                    sLastLanviVanFolder = sCSVfolder
+                    If Not lstLanviVanFolders.Contains(sCSVfolder) Then lstLanviVanFolders.Add(sCSVfolder)
                 Else
                     sCSVfolder = pelritoUtils.GetMyJobDataFolder & "\" & Path.GetFileNameWithoutExtension(sServerPath)
                     bPlainCSV = True
@@ -905,12 +903,11 @@ Public Class frmSync
         Next
 
         'ConvertLANVIVANCSVtoJFL will be called more than once if more than one job arrives concurrently, but not a big deal.
-        If sLastLanviVanFolder <> "" Then
+        For Each sLanviVanFolder As String In lstLanviVanFolders
 
-            ' Only the last burial/deeds folder seen is converted, after all downloads have
-            ' finished.
-            ConvertLANVIVANCSVtoJFL(sLastLanviVanFolder)
-        End If
+            ' Each burial/deeds folder is converted once, after all downloads have finished.
+            ConvertLANVIVANCSVtoJFL(sLanviVanFolder)
+        Next
 
         Return True
     End Function

@@ -5,15 +5,15 @@ Imports System.Text
 
 ''' <summary>
 ''' Wraps one Rebex Ftp client. Failures are reported through eErrorMessage and a False or Nothing
-''' result rather than thrown, and steps are announced through eProgressMessage. The default host,
-''' port, user and password stay in use until Configure replaces them.
+''' result rather than thrown, and steps are announced through eProgressMessage. The default host
+''' and port stay in use until Configure replaces them; user and password are empty until then.
 ''' </summary>
 Public Class pelritoFTP
     Private _client As Ftp
     Private _sHostname As String = "ie1.hostedftp.com"
     Private _iPort As Integer = 21
-    Private _sUser As String = "DemoCompany"
-    Private _sPassword As String = "<ftp-password>"
+    Private _sUser As String = ""
+    Private _sPassword As String = ""
     Public Event eErrorMessage(ByVal sMsg As String)
     Public Event eProgressMessage(ByVal sMsg As String)
 
@@ -83,6 +83,7 @@ Public Class pelritoFTP
                 pelritoUtils.pauseForSecs(1)
             ElseIf iFailPoint = 2 Then
                 RaiseEvent eErrorMessage("Company Login Failed")
+                _client.Disconnect()
                 pelritoUtils.pauseForSecs(1)
             Else
                 RaiseEvent eErrorMessage("Cerr:" & iFailPoint & " " & _sHostname)
@@ -161,12 +162,15 @@ Public Class pelritoFTP
 
     ''' <summary>
     ''' Appends "folder\name=size" lines to r, for example "out\a.txt=1024". Entries added before a
-    ''' failure stay in r. The working directory is left at the last folder visited.
+    ''' failure stay in r. After each listing the working directory goes back to where it was, so
+    ''' a relative folder's subfolders resolve from the same place.
     ''' </summary>
     Public Function GetRecursiveFileList(ByVal sFolder As String, ByVal r As List(Of String)) As Boolean
         Try
+            Dim sHome As String = _client.GetCurrentDirectory()
             _client.ChangeDirectory(sFolder)
             Dim theList As FtpList = _client.GetList()
+            _client.ChangeDirectory(sHome)
             For Each item As FtpItem In theList
                 If item.IsDirectory Then
                     If Not GetRecursiveFileList(sFolder & "\" & item.Name, r) Then Return False

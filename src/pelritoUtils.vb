@@ -11,8 +11,8 @@ Public Class pelritoUtils
                                                                                 ByVal hMod As IntPtr,
                                                                                 ByVal flags As Integer) As Integer
     Private Declare Function W32_PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String,
-                                                                               ByVal hModule As Long,
-                                                                               ByVal iSuspend As Long) As Long
+                                                                               ByVal hModule As IntPtr,
+                                                                               ByVal iSuspend As Integer) As Integer
 
     Public Shared Function GetAppArea(bHeight As Boolean) As Integer
         '  Exclusive Area : For Orientation change on full screen (e.g VGA UC:852x480 : _
@@ -519,9 +519,11 @@ Public Class pelritoUtils
 
     ''' <summary>
     ''' Drops any earlier copy of the field, then always appends ,name:"value" at the end, so an
-    ''' updated field moves to the last position. A trailing }, is kept after the new field.
+    ''' updated field moves to the last position. A trailing }, is kept after the new field. A
+    ''' leading comma is added while searching, so a first field with none is found too.
     ''' </summary>
     Public Shared Function UpdateJSONField(sFieldName As String, sNewValue As String, sJSON As String) As String
+        sJSON = "," & sJSON
         Dim sRes As String = sJSON
 
         ' if empty field reutrn empty json
@@ -568,7 +570,7 @@ Public Class pelritoUtils
             sRes = sRes & "},"
         End If
 
-        Return sRes
+        Return sRes.Substring(1)
 
     End Function
 

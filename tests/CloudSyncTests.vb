@@ -58,11 +58,15 @@ Public Class CloudSyncTests
                  "PlotID,Section,Row,Number,Grave,Forename,Surname,Born,Died,Age,Notes,Buried",
                  "P1,A,1,1,G1,John,Smith,1900,1980,80,none,1980-05-01",
                  "P1,A,1,1,G1,Mary,Smith,1905,1990,85,none,1990-06-01",
-                 "P2,A,1,2,G2,Tom,Jones,1910,1970,60,none,1970-01-01"))
-        _ftp.Put("Field1/Site9_deeds.csv", "PlotID,Section,Row,Number,Owner" & vbCrLf & "P1,A,1,1,Alice" & vbCrLf)
+                 "P2,A,1,2,G2,Tom,Jones,1910,1970,60,none,1970-01-01",
+                 ",B,2,3,G3,Ann,Brown,1920,1999,79,none,1999-02-02"))
+        _ftp.Put("Field1/Site9_deeds.csv", "PlotID,Section,Row,Number,Owner" & vbCrLf & "P1,A,1,1,Alice" & vbCrLf & ",B,2,3,Bob" & vbCrLf)
+        ' A second pair in the same sync gets its own job too.
+        _ftp.Put("Field1/Site8_burialrecords.csv", "PlotID,Section,Row,Number,Name" & vbCrLf & "Q1,C,1,1,Quarry Plot North" & vbCrLf)
+        _ftp.Put("Field1/Site8_deeds.csv", "PlotID" & vbCrLf)
         _ftp.Put("Field1/notes.txt", "n")
         Using f As frmSync = RunSync("Sync Complete")
-            Assert.EndsWith("5 Job(s) retrieved", f.Controls("lblSummary").Text)
+            Assert.EndsWith("7 Job(s) retrieved", f.Controls("lblSummary").Text)
         End Using
         Dim sJobs As String = Path.Combine(sData, "MobileData")
         Assert.Equal("{Job:""J1""},", File.ReadAllText(Path.Combine(sJobs, "J1", "J1.JFL")))
@@ -71,10 +75,14 @@ Public Class CloudSyncTests
                       "{_CLASS:""PLOT"",_FOID:""2"",_GEOM:""POINT(0 0)"",_STYLE:""Green,112"",Name:""South"",Depth:""3""},"},
                      File.ReadAllLines(Path.Combine(sJobs, "Plots", "Plots.JFL")))
         Dim sSite As String() = File.ReadAllLines(Path.Combine(sJobs, "Site9", "Site9.JFL"))
-        Assert.Equal(2, sSite.Length)
+        Assert.Equal(3, sSite.Length)
         Assert.Contains(",Forename:""John"",", sSite(0))
         Assert.Contains(",D_Owner:""Alice"",2nd Buried:""1990-06-01"",2nd Surname:""Smith"",2nd Forename:""Mary"",", sSite(0))
         Assert.DoesNotContain("D_", sSite(1))
+        ' With no plot ID, both files name the plot by section, row and number.
+        Assert.Contains("_FOID:""B~2~3"",", sSite(2))
+        Assert.EndsWith(",D_Owner:""Bob""},", sSite(2))
+        Assert.Contains("_FOID:""Q1"",", File.ReadAllText(Path.Combine(sJobs, "Site8", "Site8.JFL")))
         Assert.Equal("n", File.ReadAllText(Path.Combine(sData, "inbox", "notes.txt")))
         Assert.Empty(Directory.GetFiles(Path.Combine(_ftp.Root, "Field1")))
     End Sub
@@ -116,7 +124,7 @@ Public Class CloudSyncTests
         File.WriteAllText(Path.Combine(sData, "temp", "Vector", "old.PMM"), "")
         _ftp.Put("OS DATA/Area/a.jpg", "new-a")
         _ftp.Put("OS DATA/b.jpg", "new-b")
-        _ftp.Put("OS DATA/.../c.jpg", "c")
+        _ftp.Put("OS DATA/...", "c")
         Using f As frmSync = RunSync("Sync Complete", Nothing, Sub(oForm) Click(oForm.Controls("lnkMapSync")))
             Assert.Equal("MapSync: Active", f.Controls("lnkMapSync").Text)
             Assert.Equal("On", pelritoUtils.GetConfigSetting("MapSync"))
@@ -126,7 +134,7 @@ Public Class CloudSyncTests
         End Using
         Assert.Equal("new-a", File.ReadAllText(Path.Combine(sMaps, "Area", "a.jpg")))
         Assert.Equal("old-b", File.ReadAllText(Path.Combine(sMaps, "b.jpg")))
-        Assert.False(Directory.Exists(Path.Combine(sMaps, "...")))
+        Assert.False(File.Exists(Path.Combine(sMaps, "...")))
         Assert.False(File.Exists(Path.Combine(sData, "temp", "Vector", "old.PMM")))
         Assert.True(_ftp.Has("OS DATA/Area/a.jpg"))
     End Sub

@@ -25,10 +25,11 @@ Public Class FtpTests
         Assert.True(oFtp.RetryedSend(sLocal, "/In/a.txt", True))
         Assert.False(File.Exists(sLocal))
         _ftp.Put("In/Sub/b.txt", "bb")
-        Assert.Equal({"\\In\Sub", "\\In\a.txt"}, oFtp.GetFileList("\In").OrderBy(Function(s) s, StringComparer.Ordinal))
+        ' A relative folder: its subfolder is entered from where the listing began.
         Dim lstAll As New List(Of String)
-        Assert.True(oFtp.GetRecursiveFileList("\In", lstAll))
-        Assert.Equal({"\In\Sub\b.txt=2", "\In\a.txt=5"}, lstAll.OrderBy(Function(s) s, StringComparer.Ordinal))
+        Assert.True(oFtp.GetRecursiveFileList("In", lstAll))
+        Assert.Equal({"In\Sub\b.txt=2", "In\a.txt=5"}, lstAll.OrderBy(Function(s) s, StringComparer.Ordinal))
+        Assert.Equal({"\\In\Sub", "\\In\a.txt"}, oFtp.GetFileList("\In").OrderBy(Function(s) s, StringComparer.Ordinal))
 
         Assert.True(oFtp.RetryedRetrieve("\In\Sub\b.txt", Path.Combine(sData, "b.txt"), True))
         Assert.Equal("bb", File.ReadAllText(Path.Combine(sData, "b.txt")))
@@ -48,5 +49,23 @@ Public Class FtpTests
 
         Assert.False(oFtp.connect(False))
         Assert.False(oFtp.isConnected)
+
+        ' A refused login leaves no connection open.
+        oFtp.Configure("", "", "wrong", 0)
+        Assert.False(oFtp.connect(True))
+        Assert.False(oFtp.isConnected)
+    End Sub
+
+    <Fact>
+    Public Sub NoLoginWithoutConfiguredCredentials()
+        ' A server that would take the user and password the class once had built in.
+        Using oServer As New FtpServer("DemoCompany", "<ftp-password>")
+            Dim oFtp As New pelritoFTP
+            Dim lstErrors As New List(Of String)
+            AddHandler oFtp.eErrorMessage, Sub(s) lstErrors.Add(s)
+            oFtp.Configure("127.0.0.1", "", "", oServer.Port)
+            Assert.False(oFtp.connect(True))
+            Assert.Equal({"Company Login Failed"}, lstErrors)
+        End Using
     End Sub
 End Class

@@ -63,7 +63,7 @@ Module Sync
     End Function
 End Module
 
-''' <summary>A pyftpdlib server on 127.0.0.1 on a free port, user K-DemoCo, writable, on a folder of its own.</summary>
+''' <summary>A pyftpdlib server on 127.0.0.1 on a free port, user K-DemoCo or the one given, writable, on a folder of its own.</summary>
 Public Class FtpServer
     Implements IDisposable
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ksync-ftp-" & Guid.NewGuid().ToString("N"))
@@ -72,8 +72,12 @@ Public Class FtpServer
     Private ReadOnly _process As Process
 
     Public Sub New()
+        Me.New("K-DemoCo", "secret")
+    End Sub
+
+    Friend Sub New(sUser As String, sPassword As String)
         Directory.CreateDirectory(Root)
-        Dim oStart As New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & Port & " -w -d " & Root & " -u K-DemoCo -P secret") With {.UseShellExecute = False, .RedirectStandardError = True}
+        Dim oStart As New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & Port & " -w -d " & Root & " -u " & sUser & " -P """ & sPassword & """") With {.UseShellExecute = False, .RedirectStandardError = True}
         _process = Process.Start(oStart)
         AddHandler _process.ErrorDataReceived, Sub(s, e)
                                                    SyncLock Log

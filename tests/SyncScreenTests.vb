@@ -53,6 +53,12 @@ Public Class SyncScreenTests
         Assert.Equal("ssf", File.ReadAllText(Path.Combine(sOutbox, "A12.SSF")))
         Assert.False(File.Exists(Path.ChangeExtension(sJob, ".SSF")))
         Assert.True(File.Exists(Path.ChangeExtension(sJob, ".backupSSF")))
+
+        ' A later SSF of the same name keeps the earlier backup.
+        File.WriteAllText(Path.ChangeExtension(sJob, ".SSF"), "ssf2")
+        Using RunSync("Copied to Outbox")
+        End Using
+        Assert.Equal("ssf2", File.ReadAllText(Path.Combine(Path.GetDirectoryName(sJob), "A12(1).backupSSF")))
     End Sub
 
     <Theory>
@@ -70,7 +76,9 @@ Public Class SyncScreenTests
     <Fact>
     Public Sub ChangeSyncQueuesOnlyTheEditsSinceTheLastJobSentMarker()
         Dim sData As String = NewDataFolder(Nothing, "SYNC=Local Change")
-        Dim sJob As String = MakeJob(sData, "A12", "{Job:""A12""},",
+        ' The accents take two bytes each and the seek must not land in the edit already sent.
+        Dim sHead As String = "{Job:""A12"",Name:""" & New String(ChrW(233), 20) & """},"
+        Dim sJob As String = MakeJob(sData, "A12", sHead,
                                      "{_CLASS:""PLOT"",_FOID:""1"",_EDITTED:""Y""},",
                                      "{Comment:""Job Sent @ 01/01/2026 10:00:00"",}",
                                      "{_CLASS:""PLOT"",_FOID:""2""},",
@@ -81,7 +89,7 @@ Public Class SyncScreenTests
         Dim sOutbox As String = Path.Combine(sData, "OutBox")
         Dim sPartial As String = Directory.GetFiles(sOutbox).Single()
         Assert.Matches("A12\(\d{4}\)\.JFL$", sPartial)
-        Assert.Equal({"{Job:""A12""},", "{_CLASS:""PLOT"",_FOID:""3"",_EDITTED:""Y""},"}, File.ReadAllLines(sPartial))
+        Assert.Equal({sHead, "{_CLASS:""PLOT"",_FOID:""3"",_EDITTED:""Y""},"}, File.ReadAllLines(sPartial))
         Assert.StartsWith("{Comment:""Job Sent @ ", File.ReadAllLines(sJob).Last())
 
         ' No edits after the new marker: nothing is queued.

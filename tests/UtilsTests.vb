@@ -39,6 +39,8 @@ Public Class UtilsTests
         Assert.Equal("{A:""1"",B:""x,y"",C:""9""},", pelritoUtils.UpdateJSONField("C", "9", sJSON))
         Assert.Equal("{A:""1"",C:""3"",B:""z""},", pelritoUtils.UpdateJSONField("B", "z", sJSON))
         Assert.Equal("{A:""1"",B:""x,y"",C:""3"",D:""4""},", pelritoUtils.UpdateJSONField("D", "4", sJSON))
+        ' The first field of a settings string has no comma before it.
+        Assert.Equal("B:""2"",,A:""9""", pelritoUtils.UpdateJSONField("A", "9", "A:""1"",B:""2"","))
 
         Assert.Equal("B:""2"",", pelritoUtils.RemoveJSONfield("A", "A:""1"",B:""2"","))
         Assert.Equal("A:""1"",", pelritoUtils.RemoveJSONfield("B", "A:""1"",B:""2"","))

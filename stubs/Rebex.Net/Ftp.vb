@@ -157,6 +157,10 @@ Public Class Ftp
         _client.SetWorkingDirectory(RemotePath(sPath))
     End Sub
 
+    Public Function GetCurrentDirectory() As String
+        Return _client.GetWorkingDirectory()
+    End Function
+
     ''' <summary>Lists the current folder: its folders and files.</summary>
     Public Function GetList() As FtpList
         Dim oList As New FtpList
