@@ -555,16 +555,16 @@ Public Class pelritoUtils
 
         End If
 
-        Dim sTypo As String
+        Dim sNewField As String
 
         If (sRes.EndsWith("},")) Then
             sRes = sRes.Substring(0, sRes.Length - 2)
             bAtEnd = True
         End If
 
-        sTypo = sFieldName & """" & sNewValue & """"
+        sNewField = sFieldName & """" & sNewValue & """"
 
-        sRes = sRes & sTypo
+        sRes = sRes & sNewField
 
         If (bAtEnd = True) Then
             sRes = sRes & "},"
@@ -810,9 +810,9 @@ Public Class pelritoUtils
 
         'return app location in case of PC
         If pelritoUtils.isPC() Then
-            Dim ommyFilePath As String = getAppPath() & "\Redirect.txt"
-            If File.Exists(ommyFilePath) Then
-                Dim res As String = ReadCompleteFile(ommyFilePath)
+            Dim sRedirectFile As String = getAppPath() & "\Redirect.txt"
+            If File.Exists(sRedirectFile) Then
+                Dim res As String = ReadCompleteFile(sRedirectFile)
                 res = res.Replace(Environment.NewLine, "")
                 If Directory.Exists(res) Then
                     Return res
