@@ -45,9 +45,9 @@ Public Class pelritoFTP
                 oNC = New NetworkCredential(sProxyUser, sProxyPassword)
 
                 _client.Proxy = New FtpProxy(eProxy_Type, pelritoUtils.GetConfigSetting("PROXYSERVER"), pelritoUtils.ToInt(pelritoUtils.GetConfigSetting("PROXYPORT")), oNC)
-                ' Proxy type 4 with no proxy user switches the authentication method to value 1.
-                If eProxy_Type = CType(4, FtpProxyType) And sProxyUser = "" Then
-                    _client.Proxy.AuthenticationMethod = CType(1, FtpProxyAuthentication)
+                ' An HTTP CONNECT proxy with no proxy user is used without authentication.
+                If eProxy_Type = FtpProxyType.HttpConnect And sProxyUser = "" Then
+                    _client.Proxy.AuthenticationMethod = FtpProxyAuthentication.None
                 End If
             End If
         End If
