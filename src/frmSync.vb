@@ -70,9 +70,7 @@ Public Class frmSync
     ''' </summary>
     Private Function PartialSuffix() As String
 
-        Dim maxPartialNumber As Double = 9999
-        Dim theRandomDoubleBetweenZeroAndOne As Double = (New Random()).NextDouble()
-        Return (theRandomDoubleBetweenZeroAndOne * maxPartialNumber).ToString("0000")
+        Return ((New Random()).NextDouble() * 9999).ToString("0000")
     End Function
     Private Function BuildChangesFile(ByVal sJOB As String, ByVal sPartialJOB As String) As Boolean
 

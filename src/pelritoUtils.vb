@@ -405,11 +405,7 @@ Public Class pelritoUtils
             iNextIndex = strline.Length
         End If
 
-        Dim sField As String = strline.Substring(iIndex + 1, iNextIndex - iIndex - 1)
-
-        sRet = sField
-
-        Return sRet
+        Return strline.Substring(iIndex + 1, iNextIndex - iIndex - 1)
     End Function
 
     ''' <summary>
@@ -426,11 +422,7 @@ Public Class pelritoUtils
                 Return 0
             End If
 
-            Dim n As Double
-
-            n = Convert.ToDouble(sVal)
-
-            Return n
+            Return Convert.ToDouble(sVal)
         Catch ex As Exception
             Return 0
         End Try
@@ -610,12 +602,9 @@ Public Class pelritoUtils
             Return ""
         End If
 
-        Dim sReturnValue As String
         ' Worked example: in ,GPSDRIVER:"PRECISION", the index lands on the opening quote at 11
         ' and the closing quote is at 21, so Substring(12, 9) gives PRECISION.
-        sReturnValue = sJSON.Substring(iFieldIndex + 1, iFieldEndValueIndex - iFieldIndex - 1)
-
-        Return sReturnValue
+        Return sJSON.Substring(iFieldIndex + 1, iFieldEndValueIndex - iFieldIndex - 1)
 
     End Function
 
@@ -675,10 +664,7 @@ Public Class pelritoUtils
             Return ""
         End If
 
-        Dim sReturnValue As String
-        sReturnValue = sJSON.Substring(iFieldEndValueIndex + 2)
-
-        Return sReturnValue
+        Return sJSON.Substring(iFieldEndValueIndex + 2)
     End Function
 
     ''' <summary>
@@ -962,11 +948,7 @@ Public Class pelritoUtils
         ' Returns -1 for a missing file so it stays distinct from an empty file's 0.
         If (File.Exists(sFile) = False) Then Return -1
 
-        Dim fl As FileInfo = New FileInfo(sFile)
-        Dim l As Long
-
-        l = fl.Length
-        Return l
+        Return New FileInfo(sFile).Length
 
     End Function
 
@@ -1058,11 +1040,7 @@ Public Class pelritoUtils
     End Function
     Public Shared Function ShortReadableDate(d As DateTime) As String
 
-        Dim sDate As String
-
-        sDate = d.ToString("ddMMM") & (d.Year - 2000).ToString("00")
-
-        Return sDate
+        Return d.ToString("ddMMM") & (d.Year - 2000).ToString("00")
 
     End Function
 
@@ -1082,9 +1060,7 @@ Public Class pelritoUtils
     Public Shared Function StandardURLDate(d As DateTime) As String
 
         ' Month comes before day here, unlike StandardDate.
-        Dim sDate As String = d.ToString("MM/dd/yyyy HH:mm:ss")
-
-        Return sDate
+        Return d.ToString("MM/dd/yyyy HH:mm:ss")
 
     End Function
 
@@ -1098,13 +1074,10 @@ Public Class pelritoUtils
 
     End Function
     Public Shared Function GetAppVer() As String
-        Dim res As String
-        res = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Major() & "." & _
+        Return System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Major() & "." & _
               System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Minor() & "." & _
               System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Build() & "." & _
               System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Revision()
-
-        Return res
 
     End Function
 
@@ -1143,17 +1116,13 @@ Public Class pelritoUtils
     End Function
 
     Public Shared Function MkTimeStampedUnique(sFile As String)
-        Dim sRes As String
-
         Dim sPath As String = System.IO.Path.GetDirectoryName(sFile)
         Dim sBaseName As String = System.IO.Path.GetFileNameWithoutExtension(sFile)
         Dim sExt As String = System.IO.Path.GetExtension(sFile)
 
         ' The stamp holds day, hours, minutes and seconds only, and the name is not checked for
         ' existence.
-        sRes = sPath & "\" & sBaseName & "(" & DateTime.Now.ToString("ddHHmmss") & ")" & sExt
-
-        Return sRes
+        Return sPath & "\" & sBaseName & "(" & DateTime.Now.ToString("ddHHmmss") & ")" & sExt
 
     End Function
     Public Shared Function GetJobStatus(sJob As String) As String
@@ -1263,13 +1232,9 @@ Public Class pelritoUtils
     End Function
 
     Public Shared Function GenerateStartingFOID() As Long
-        Dim l As Long
-
         ' Values count 100-nanosecond ticks. Calls within one tick of the system clock's
         ' resolution return the same value.
-        l = DateTime.Now.Ticks
-
-        Return l
+        Return DateTime.Now.Ticks
     End Function
 
     Shared Sub logtofile(sLine As String)
