@@ -1,4 +1,4 @@
-' The sync screen's cloud jobs (S6 to S10 and S12 of JOBS.md) against the test run's pyftpdlib server.
+' The sync screen's cloud jobs against the test run's pyftpdlib server.
 <Collection("ftp")>
 Public Class CloudSyncTests
     Private ReadOnly _ftp As FtpServer

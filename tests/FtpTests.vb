@@ -1,4 +1,4 @@
-' pelritoFTP's public calls (U11 of JOBS.md) against the test run's pyftpdlib server.
+' pelritoFTP's public calls against the test run's pyftpdlib server.
 <Collection("ftp")>
 Public Class FtpTests
     Private ReadOnly _ftp As FtpServer

@@ -1,4 +1,4 @@
-' The progress control pelritoProgress (U12 of JOBS.md).
+' The progress control pelritoProgress.
 Public Class ProgressTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' The sync screen's local jobs (S1 to S5 and S11 of JOBS.md), each through frmSync shown on a data folder.
+' The sync screen's local jobs, each through frmSync shown on a data folder.
 Imports System.IO.Compression
 
 Public Class SyncScreenTests

@@ -1,4 +1,4 @@
-' The calls of pelritoUtils for the rest of the program (U1 to U9 of JOBS.md; U10 needs a Windows DLL).
+' The calls of pelritoUtils for the rest of the program; PlaySoundFile needs a Windows DLL and has no test.
 Imports System.Drawing
 Imports System.Globalization
 
