@@ -76,7 +76,7 @@ Public Class SyncScreenTests
     <Fact>
     Public Sub ChangeSyncQueuesOnlyTheEditsSinceTheLastJobSentMarker()
         Dim sData As String = NewDataFolder(Nothing, "SYNC=Local Change")
-        ' The accents take two bytes each and the seek must not land in the edit already sent.
+        ' The accents take two bytes each, so an offset counted in bytes would land in the edit already sent.
         Dim sHead As String = "{Job:""A12"",Name:""" & New String(ChrW(233), 20) & """},"
         Dim sJob As String = MakeJob(sData, "A12", sHead,
                                      "{_CLASS:""PLOT"",_FOID:""1"",_EDITTED:""Y""},",
